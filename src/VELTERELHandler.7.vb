@@ -1,3 +1,4 @@
+Imports IO = System.IO
 Imports EarthSoft.EDP
 Imports System.Text
 Imports System.Windows.Forms

@@ -195,10 +195,12 @@ Partial Public Class VELTERELHandler
         ' external_value is a '|'-separated list gives one trimmed entry per code. Only active
         ' ('A') COG_LOCATIONS rows are read.
         Dim fieldSql As String = String.Format("SELECT RTRIM(LTRIM(cs.Value)) as external_value, internal_value FROM rt_remap_detail CROSS APPLY STRING_SPLIT(external_value, '|') cs WHERE external_field LIKE '%sys_loc_code%'AND status_flag = 'A' AND remap_code = 'COG_LOCATIONS'")
-        Dim ds_result As New DataSet
-        Efd.package.Connection.Fill(ds_result, "rt_remap_detail", New EarthSoft.Common.Data.SafeSqlString(fieldSql))
-        ' The previous table in ht_db is replaced, not merged.
-        ht_db = AddHash(ds_result)
+        If Efd.package.Connection IsNot Nothing Then
+            Dim ds_result As New DataSet
+            Efd.package.Connection.Fill(ds_result, "rt_remap_detail", New EarthSoft.Common.Data.SafeSqlString(fieldSql))
+            ' The previous table in ht_db is replaced, not merged.
+            ht_db = AddHash(ds_result)
+        End If
     End Sub
 
     Public Sub AfterDataLoad(table As EddTable)
