@@ -94,9 +94,7 @@ Namespace EarthSoft.EDP.IO
                             data.Columns.Add(reader.GetValue(i)?.ToString)
                         Next
                         While reader.Read()
-                            Dim values(reader.FieldCount - 1) As Object
-                            reader.GetValues(values)
-                            data.Rows.Add(values)
+                            data.Rows.Add(Enumerable.Range(0, data.Columns.Count).Select(Function(i) reader.GetValue(i)).ToArray())
                         End While
                     End If
                     source.Tables.Add(data)
