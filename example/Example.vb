@@ -1,5 +1,5 @@
 ' The host's part, as a console program: format, package, handler, then a load or a pre-sampling EDD.
-'   Example.exe [-w] FILE [TABLE]          load FILE (TABLE for text files; default: the file's name)
+'   Example.exe [-w] FILE [TABLE] ...      load each FILE into one EDD (TABLE for text files; default: the file's name)
 '   Example.exe [-w] presample TASK field|lab
 ' -w switches the suppressed warnings back on. VELTEREL_DB (an Npgsql connection string) and
 ' VELTEREL_FACILITY (facility id) connect the package to the database; unset, there is none.
@@ -24,9 +24,14 @@ Module Example
         If args.Length = 3 AndAlso args(0) = "presample" Then
             Console.WriteLine(handler.PopulatePreSamplingEdd(efd, efd.package, args(1), args(2)))
         ElseIf args.Length > 0 Then
-            handler.Open(args(0), efd, If(args.Length > 1, args(1), System.IO.Path.GetFileNameWithoutExtension(args(0))))
+            ' Each argument with an extension is a file; one without is the table of the file before it.
+            For i = 0 To args.Length - 1
+                If System.IO.Path.HasExtension(args(i)) Then
+                    handler.Open(args(i), efd, If(i + 1 < args.Length AndAlso Not System.IO.Path.HasExtension(args(i + 1)), args(i + 1), System.IO.Path.GetFileNameWithoutExtension(args(i))))
+                End If
+            Next
         Else
-            Console.Error.WriteLine("usage: Example.exe [-w] FILE [TABLE] | [-w] presample TASK field|lab")
+            Console.Error.WriteLine("usage: Example.exe [-w] FILE [TABLE] ... | [-w] presample TASK field|lab")
             Return 2
         End If
 
