@@ -25,7 +25,7 @@ Namespace EarthSoft.EDP.IO
             For Each table As EddTable In tables
                 If Not source.Tables.Contains(table.TableName) Then Continue For
                 Dim data As DataTable = source.Tables(table.TableName)
-                Dim names = data.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).ToList()
+                Dim names = ColumnNames(data).ToList()
                 table.InitializeLoad()
                 For Each r As DataRow In data.Rows
                     Add(table, names, r.ItemArray)
