@@ -27,7 +27,8 @@ Namespace EarthSoft.Common.Data
         Public MustOverride ReadOnly Property SelectedFacility As Facility
         Public MustOverride Function Clone() As Connection
         ''' <summary>Adds the query's rows to the table of that name (made from the query's columns when
-        ''' the DataSet lacks it), each made with NewRow and every field set, as the host loads rows.</summary>
+        ''' the DataSet lacks it), each made with NewRow and every field that holds a value set, as the
+        ''' host loads rows.</summary>
         Public MustOverride Sub Fill(ByVal ds As DataSet, ByVal tableName As String, ByVal sql As SafeSqlString)
         ''' <summary>The first field of the first row, or Nothing when there is no row. Parameters are
         ''' named @p0, @p1, ...</summary>

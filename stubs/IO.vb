@@ -6,13 +6,14 @@ Imports Microsoft.VisualBasic.FileIO
 Namespace EarthSoft.EDP.IO
 
     Friend Module Rows
-        ''' <summary>Makes a row with NewRow, sets every field the table has (an empty one as DBNull) so
-        ''' the table's column checks run as they do in the host, then adds the row.</summary>
+        ''' <summary>Makes a row with NewRow, sets each field the table has that holds a value so the
+        ''' table's column checks run as they do in the host (an empty one stays DBNull: setting it would
+        ''' wipe a value that a check computed), then adds the row.</summary>
         Friend Sub Add(ByVal table As DataTable, ByVal names As IList(Of String), ByVal values As IList(Of Object))
             Dim row As DataRow = table.NewRow()
             For i = 0 To Math.Min(names.Count, values.Count) - 1
-                If table.Columns.Contains(names(i)) Then
-                    row(names(i)) = If(values(i) Is Nothing OrElse values(i).ToString = "", DBNull.Value, values(i))
+                If table.Columns.Contains(names(i)) AndAlso values(i) IsNot Nothing AndAlso values(i).ToString <> "" Then
+                    row(names(i)) = values(i)
                 End If
             Next
             table.Rows.Add(row)

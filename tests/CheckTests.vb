@@ -156,7 +156,10 @@ Public Class CheckTests
     <Fact>
     Public Sub Water_level_elevation_computed()
         Dim edd As New Edd()
-        Dim row = edd.Add("WaterLevel_v1", "historical_reference_elev=100.1234567", "water_level_depth=1")
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "WaterLevel_v1.txt")
+        IO.File.WriteAllText(file, "LOC-A" & vbTab & "1" & vbTab & "100.1234567" & vbTab & vbTab & vbTab & vbLf)
+        Assert.True(edd.Handler.Open(file, edd.Efd, "WaterLevel_v1"))
+        Dim row = edd.Efd.Tables("WaterLevel_v1").Rows(0)
         Assert.Equal("99.123457", row("water_level_elev"))
         row("water_level_depth") = "deep"
         Assert.Equal("", row("water_level_elev"))
