@@ -180,8 +180,8 @@ Partial Public Class VELTERELHandler
         End If
 
         ' Detached rows are skipped above because they are not yet part of the table being
-        ' validated.
-        Dim criteria As String = String.Format(TEST_CRITERIA, e.Row.ItemArray)
+        ' validated. Quotes inside the values are doubled so that they stay inside their literals.
+        Dim criteria As String = String.Format(TEST_CRITERIA, e.Row.ItemArray.Select(Function(v) v.ToString.Replace("'", "''")).ToArray())
         ' A '#' inside any value would be read by DataTable.Select as a date delimiter, so such
         ' rows are left unchecked and keep whatever ERR65 state they had.
         If criteria.IndexOf("#") < 0 Then

@@ -57,18 +57,19 @@ Partial Public Class VELTERELHandler
     ''' </summary>
     Public Overrides Sub Grid_ClickCellButton(ByVal sender As Object, ByVal e As Object, ByVal edp As Object)
 
-        Dim od As New OpenFileDialog
-        With od
-            .Title = "Select File"
-            .Filter = "All Files (*.*)|*.*|PDF Files (*.pdf)|*.pdf|Image Files (*.jpg; *jpeg; *.bmp; *.png; *.gif)|*.jpg; *.jpeg; *.bmp; *.png; *.gif"
-            Dim result = .ShowDialog
-            If result = Windows.Forms.DialogResult.Cancel Then Exit Sub
-        End With
+        Using od As New OpenFileDialog
+            With od
+                .Title = "Select File"
+                .Filter = "All Files (*.*)|*.*|PDF Files (*.pdf)|*.pdf|Image Files (*.jpg; *jpeg; *.bmp; *.png; *.gif)|*.jpg; *.jpeg; *.bmp; *.png; *.gif"
+                Dim result = .ShowDialog
+                If result = Windows.Forms.DialogResult.Cancel Then Exit Sub
+            End With
 
-        ' The cell shows only the file name. The full path goes on so the file can be located.
-        e.Cell.Value = System.IO.Path.GetFileName(od.FileName)
+            ' The cell shows only the file name. The full path goes on so the file can be located.
+            e.Cell.Value = System.IO.Path.GetFileName(od.FileName)
 
-        PopulatedFileFields(e, od.FileName)
+            PopulatedFileFields(e, od.FileName)
+        End Using
     End Sub
 
     ''' <summary>
@@ -185,8 +186,7 @@ Partial Public Class VELTERELHandler
     Public Function Populate_dt_static_props(ByVal eddRow As DataRow) As Boolean
         ' True when geologic_unit_code or any of the listed property columns holds a value. False
         ' only when all of them are null.
-        If Not (eddRow("geo_sample_code") Is DBNull.Value _
-           AndAlso eddRow("e") Is DBNull.Value _
+        If Not (eddRow("e") Is DBNull.Value _
            AndAlso eddRow("e_max") Is DBNull.Value _
            AndAlso eddRow("e_min") Is DBNull.Value _
            AndAlso eddRow("n") Is DBNull.Value _
@@ -219,8 +219,7 @@ Partial Public Class VELTERELHandler
 
     Public Function Populate_dt_atterberg(ByVal eddRow As DataRow) As Boolean
         ' True when activity or any of the listed limit columns holds a value.
-        If Not (eddRow("geo_sample_code") Is DBNull.Value _
-           AndAlso eddRow("liquid_limit") Is DBNull.Value _
+        If Not (eddRow("liquid_limit") Is DBNull.Value _
            AndAlso eddRow("plastic_limit") Is DBNull.Value _
            AndAlso eddRow("shrinkage_limit") Is DBNull.Value _
            AndAlso eddRow("flow_index") Is DBNull.Value _
@@ -244,7 +243,7 @@ Partial Public Class VELTERELHandler
         ElseIf targetRow.Table.Columns.Contains("sys_sample_code") Then
             targetRow("sys_sample_code") = eddRow("geo_sample_code")
         End If
-        Return eddRow("liquid_limit")
+        Return eddRow("liquid_limit").ToString
 
     End Function
 

@@ -182,7 +182,7 @@ Partial Public Class VELTERELHandler
             ' Only true, t, yes or y (any case) set disableERR18. Any other setting value leaves
             ' the check on.
             Dim v As String = EarthSoft.Common.Data.Config.getString("VELTEREL.VELTERELHandler", "suppress.sys_loc_code.check", Nothing, Nothing, Efd.package.Connection)
-            Select Case v.ToLower()
+            Select Case v?.ToLower()
                 Case "true", "t", "yes", "y"
                     disableERR18 = True
             End Select

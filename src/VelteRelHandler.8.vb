@@ -44,12 +44,12 @@ Partial Public Class VELTERELHandler
 
     ' If result_value is numeric then copy it into result_numeric.
     Public Overloads Function GetResultValue(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As String
-        ' A null result_value becomes an empty string and skips parsing. TryParse uses the current
-        ' culture.
+        ' A null result_value becomes an empty string and skips parsing. TryParse reads the point
+        ' as the decimal separator, whatever the current culture.
         Dim result_value As String = eddRow("result_value").ToString
         If result_value <> String.Empty Then
             Dim result_numeric As Double
-            If Double.TryParse(result_value, result_numeric) Then
+            If Double.TryParse(result_value, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, result_numeric) Then
                 ' set the result_numeric since that did not automatically work
                 targetRow("result_numeric") = result_numeric
             End If
@@ -62,7 +62,8 @@ Partial Public Class VELTERELHandler
     ' Populate the lnapl_analyte_detail table
     Public Overloads Function Populate_lnapl_analyte_detail(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As String
         ' Values fill columns by position, so this order must match rt_analyte_detail. A row is
-        ' added on every call with no duplicate check.
+        ' added only when no row holds the same cas_rn.
+        If targetRow.Table.DataSet.Tables("rt_analyte_detail").Select(String.Format("cas_rn = '{0}'", eddRow("lnapl_cas_rn").ToString.Replace("'", "''"))).Length > 0 Then Return eddRow("lnapl_cas_rn")
         targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows.Add(
             New Object() {
                 eddRow("lnapl_cas_rn"),
@@ -77,6 +78,7 @@ Partial Public Class VELTERELHandler
 
     ' Populate the dnapl_analyte_detail table
     Public Overloads Function Populate_dnapl_analyte_detail(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As String
+        If targetRow.Table.DataSet.Tables("rt_analyte_detail").Select(String.Format("cas_rn = '{0}'", eddRow("dnapl_cas_rn").ToString.Replace("'", "''"))).Length > 0 Then Return eddRow("dnapl_cas_rn")
         targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows.Add(
             New Object() {
                 eddRow("dnapl_cas_rn"),

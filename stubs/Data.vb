@@ -102,11 +102,11 @@ Namespace EarthSoft.Common.Data
     End Class
 
     Public Class Config
-        ''' <summary>string_value of st_config for the section and key; the default, else an empty
-        ''' string, when unset. The fourth argument is the host's, which the handler leaves Nothing.</summary>
+        ''' <summary>string_value of st_config for the section and key; the default (which may be
+        ''' Nothing) when unset. The fourth argument is the host's, which the handler leaves Nothing.</summary>
         Public Shared Function getString(ByVal section As String, ByVal key As String, ByVal defaultValue As String, ByVal options As Object, ByVal connection As Connection) As String
             Dim value As Object = connection.ExecuteScalar("select string_value from st_config where config_section = @p0 and config_key = @p1", section, key)
-            If value Is Nothing OrElse IsDBNull(value) Then Return If(defaultValue, "")
+            If value Is Nothing OrElse IsDBNull(value) Then Return defaultValue
             Return value.ToString
         End Function
     End Class

@@ -223,6 +223,10 @@ Public Class CheckTests
         Assert.Equal({EddErrors.ERR65}, edd.Codes(reextract))
         Dim dated = edd.Add("TestBatch_v1", key.Select(Function(k) k.Replace("8260", "#8260")).ToArray())
         Assert.Empty(edd.Codes(dated))
+        Dim quoted = key.Select(Function(k) k.Replace("S-1", "S'1")).ToArray()
+        Assert.Equal({EddErrors.ERR65}, edd.Codes(edd.Add("TestBatch_v1", quoted)))
+        edd.Add("TestResults_v1", quoted)
+        Assert.Empty(edd.Codes(edd.Add("TestBatch_v1", quoted)))
     End Sub
 
     ' Job 11: the handler's texts, the named codes' texts, and the warnings suppressed on every new error list.

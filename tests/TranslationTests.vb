@@ -74,6 +74,8 @@ Public Class TranslationTests
         Dim codeRow = byCode.NewRow()
         edd.Handler.GetLiquidLimit(geo, codeRow)
         Assert.Equal("S-1", codeRow("sys_sample_code"))
+        geo("liquid_limit") = DBNull.Value
+        Assert.Equal("", edd.Handler.GetLiquidLimit(geo, codeRow))
     End Sub
 
     ' Job 15: the Populate_* and Has* predicates that decide which target tables a row reaches.
@@ -89,7 +91,7 @@ Public Class TranslationTests
         Assert.False(h.Populate_dt_coordinate(location))
         Assert.False(h.HasSubfacilityCode(location) OrElse h.Populate_rt_company(location) OrElse h.Populate_dt_measure_datum(location))
 
-        Dim geo = edd.Add("GeoSample_v1", "sys_loc_code=A")
+        Dim geo = edd.Add("GeoSample_v1", "geo_sample_code=G", "sys_loc_code=A")
         Assert.False(h.Populate_dt_static_props(geo) OrElse h.Populate_dt_atterberg(geo) OrElse h.PopulateStaticProp(geo))
         geo("geologic_unit_code") = "U"
         Assert.True(h.Populate_dt_static_props(geo) AndAlso h.PopulateStaticProp(geo))
@@ -119,7 +121,13 @@ Public Class TranslationTests
         results.Columns.Add("file_type")
         results.Columns.Add("ebatch")
         Dim t = results.NewRow()
-        Assert.Equal("1.5", h.GetResultValue(edd.Add("TestResults_v1", "result_value=1.5"), t))
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal("1.5", h.GetResultValue(edd.Add("TestResults_v1", "result_value=1.5"), t))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
         Assert.Equal(1.5, t("result_numeric"))
         Assert.Equal("ND", h.GetResultValue(edd.Add("TestResults_v1", "result_value=ND"), t))
         Assert.Equal(1.5, t("result_numeric"))
@@ -129,8 +137,10 @@ Public Class TranslationTests
             detail.Columns.Add(c)
         Next
         Dim level = edd.Add("WaterLevel_v1", "lnapl_cas_rn=L-1", "dnapl_cas_rn=D-1")
-        Assert.Equal("L-1", h.Populate_lnapl_analyte_detail(level, t))
-        Assert.Equal("D-1", h.Populate_dnapl_analyte_detail(level, t))
+        For pass = 1 To 2
+            Assert.Equal("L-1", h.Populate_lnapl_analyte_detail(level, t))
+            Assert.Equal("D-1", h.Populate_dnapl_analyte_detail(level, t))
+        Next
         Assert.Equal({"L-1", "D-1"}, Values(detail, "cas_rn"))
         Assert.Equal({"R", "R"}, Values(detail, "status_flag"))
 
