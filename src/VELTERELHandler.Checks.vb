@@ -373,7 +373,7 @@ Partial Public Class VELTERELHandler
                     AddError(e.Row, e.Column, EddErrors.ERR08)
                 Else
                     'We must check the value in rt_company table
-                    Dim r As DataRow() = CType(_formatDefinition.package, DataSet).Tables("rt_company").Select(String.Format("company_code='{0}' and company_type <> 'LAB'", data_provider.Replace("'", "''")))
+                    Dim r As DataRow() = _formatDefinition.package.Tables("rt_company").Select(String.Format("company_code='{0}' and company_type <> 'LAB'", data_provider.Replace("'", "''")))
                     If (r.Length > 0) Then
                         'Found on cached table
                         RemoveError(e.Row, e.Column, EddErrors.ERR08)
@@ -413,11 +413,10 @@ Partial Public Class VELTERELHandler
                     Exit Sub
                 End If
             End If
-            Dim parentRow As DataRow = sampleRow
 
             ' Any exception here, such as a value CDate cannot convert, is swallowed below, and
             ' the row's ERR09 state stays as it was.
-            If Not row(date_field) Is DBNull.Value AndAlso Not parentRow("sample_date") Is DBNull.Value AndAlso CDate(row(date_field)) < CDate(parentRow("sample_date")) Then
+            If Not row(date_field) Is DBNull.Value AndAlso Not sampleRow("sample_date") Is DBNull.Value AndAlso CDate(row(date_field)) < CDate(sampleRow("sample_date")) Then
                 AddError(e.Row, row.Table.Columns(date_field), EddErrors.ERR09)
             Else
                 RemoveError(e.Row, row.Table.Columns(date_field), EddErrors.ERR09)
@@ -440,7 +439,7 @@ Partial Public Class VELTERELHandler
             Dim theSampleDate As DateTime
             If DateTime.TryParse(row("sample_date").ToString(), theSampleDate) Then
                 'If we are not excluding the error for this specific sample type let's verify it
-                Dim rSampleType As DataRow() = CType(_formatDefinition.package, DataSet).Tables("rt_sample_type").Select(String.Format("sample_type_code='{0}'", row("sample_type_code").ToString.Replace("'", "''")))
+                Dim rSampleType As DataRow() = _formatDefinition.package.Tables("rt_sample_type").Select(String.Format("sample_type_code='{0}'", row("sample_type_code").ToString.Replace("'", "''")))
                 ' Sample types missing from rt_sample_type, or of class LQ, are exempt from the
                 ' database check, and any earlier errors are cleared.
                 If rSampleType.Length = 0 OrElse rSampleType(0)("sample_type_class").ToString.ToUpper = "LQ" Then

@@ -5,8 +5,8 @@ Partial Public Class VELTERELHandler
 
     Friend Sub ERR21(ByVal e As DataColumnChangeEventArgs)
         Dim row As DataRow = e.Row
-        If row.IsNull("parent_sample_code") AndAlso row.IsNull("sample_type_code") = False AndAlso (_formatDefinition.package).Tables.Contains("rt_sample_type") Then
-            Dim rowSampleType As DataRow = ((_formatDefinition.package).Tables("rt_sample_type")).Rows.Find(row("sample_type_code"))
+        If row.IsNull("parent_sample_code") AndAlso row.IsNull("sample_type_code") = False AndAlso _formatDefinition.package.Tables.Contains("rt_sample_type") Then
+            Dim rowSampleType As DataRow = _formatDefinition.package.Tables("rt_sample_type").Rows.Find(row("sample_type_code"))
             If rowSampleType IsNot Nothing AndAlso rowSampleType("needs_parent_sample").ToString.ToUpper = "Y" Then
                 AddError(e.Row, e.Row.Table.Columns("parent_sample_code"), EarthSoft.EDP.EddErrors.REC_PARENT_KEY_NOT_FOUND_SEVERITY)
             Else
@@ -55,7 +55,7 @@ Partial Public Class VELTERELHandler
     End Sub
 
     Friend Sub ERR24(ByVal e As DataColumnChangeEventArgs)
-        If ((e.Row.IsNull("end_depth") = True) OrElse (e.Row.Item("end_depth").ToString.Equals("")) = True) And (e.Row.IsNull("material_type") = False) Then
+        If (e.Row.IsNull("end_depth") OrElse e.Row.Item("end_depth").ToString.Equals("")) And Not e.Row.IsNull("material_type") Then
             AddError(e.Row, e.Row.Table.Columns("end_depth"), EarthSoft.EDP.EddErrors.REC_MATERIAL_TYPE_WITHOUT_INTERVAL_SEVERITY)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("end_depth"), EarthSoft.EDP.EddErrors.REC_MATERIAL_TYPE_WITHOUT_INTERVAL_SEVERITY)
@@ -105,8 +105,7 @@ Partial Public Class VELTERELHandler
     End Sub
 
     Friend Sub ERR27(ByVal e As DataColumnChangeEventArgs)
-        Dim dr As DataRow
-        dr = e.Row
+        Dim dr As DataRow = e.Row
         If (dr.Item("datum_value") IsNot System.DBNull.Value OrElse dr.Item("datum_unit") IsNot System.DBNull.Value OrElse dr.Item("step_or_linear") IsNot System.DBNull.Value OrElse dr.Item("datum_collection_method_code") IsNot System.DBNull.Value OrElse dr.Item("datum_desc") IsNot System.DBNull.Value) Then
             If dr.Item("datum_start_date") Is System.DBNull.Value Then
                 AddError(e.Row, dr.Table.Columns("datum_start_date"), EarthSoft.EDP.EddErrors.CONDDT_CANNOT_BE_NULL)

@@ -36,8 +36,7 @@ Partial Public Class VELTERELHandler
             targetRow("EQUIP_SIZE") = eddRow("SIZE")
         End If
         If Not eddRow.IsNull("remark") Then
-            Dim remark As String = eddRow("remark")
-            Return remark
+            Return eddRow("remark")
         End If
         Return String.Empty
     End Function
@@ -121,9 +120,7 @@ Partial Public Class VELTERELHandler
     Public Overloads Function GetSysLocCode(ByVal eddRow As DataRow)
         If Not eddRow.IsNull("sys_loc_code") Then
             ' rename SYS_LOC_CODE to new longer format
-            Dim key_column As String = eddRow("sys_loc_code").ToString
-            Dim new_value As String = Me.RemapSysLocCode(key_column)
-            Return new_value
+            Return RemapSysLocCode(eddRow("sys_loc_code").ToString)
         End If
         Return DBNull.Value
     End Function
@@ -178,8 +175,7 @@ Partial Public Class VELTERELHandler
         Dim dt As DateTime = eddRow("file_date")
         ' This drops seconds and fractions, so 14:35:52.700 becomes 14:35:00. The result's
         ' DateTimeKind is Unspecified.
-        Dim new_dt = New DateTime(dt.Year, dt.Month, dt.Day, dt.Hour, dt.Minute, 0)
-        Return new_dt
+        Return New DateTime(dt.Year, dt.Month, dt.Day, dt.Hour, dt.Minute, 0)
     End Function
 
     Public Function MatrixClass_LAB(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As String
@@ -245,7 +241,7 @@ Partial Public Class VELTERELHandler
                 Case ".xml"
                     loaded = EarthSoft.EDP.IO.XmlFile.LoadFile(filename, Efd)
                 Case ".csv"
-                    loaded = EarthSoft.EDP.IO.TextFile.LoadFile(filename, Efd.GetTable(tablename), ","c, Chr(34))
+                    loaded = EarthSoft.EDP.IO.TextFile.LoadFile(filename, Efd.GetTable(tablename), ","c, ControlChars.Quote)
                 Case ".zip", ".edd"
                     loaded = EarthSoft.EDP.IO.ZipFile.LoadFile(filename, Efd)
                 Case ".mdb"

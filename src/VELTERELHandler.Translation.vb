@@ -61,8 +61,7 @@ Partial Public Class VELTERELHandler
             With od
                 .Title = "Select File"
                 .Filter = "All Files (*.*)|*.*|PDF Files (*.pdf)|*.pdf|Image Files (*.jpg; *jpeg; *.bmp; *.png; *.gif)|*.jpg; *.jpeg; *.bmp; *.png; *.gif"
-                Dim result = .ShowDialog
-                If result = Windows.Forms.DialogResult.Cancel Then Exit Sub
+                If .ShowDialog = DialogResult.Cancel Then Exit Sub
             End With
 
             ' The cell shows only the file name. The full path goes on so the file can be located.
@@ -81,34 +80,33 @@ Partial Public Class VELTERELHandler
             If IO.File.Exists(filename) Then
                 ' Files must already hold the format's file table, because its file_type column
                 ' supplies the lookup.
-                Dim col As EarthSoft.EDP.EddColumn = CType(Files.Columns("file_type"), EarthSoft.EDP.EddColumn)
+                Dim col As EddColumn = Files.Columns("file_type")
                 If col.Lookup Is Nothing Then
-                    .Item("file_type").value = (IO.Path.GetExtension(filename))
+                    .Item("file_type").value = IO.Path.GetExtension(filename)
                 Else
                     ' The extension includes its leading dot (for example ".pdf") and is matched
                     ' against the lookup view's sort key. The first matching row supplies
                     ' file_type. With no match, the raw extension is stored.
-                    Dim filteredDv As DataRowView() = CType(col.Lookup, DataView).FindRows(IO.Path.GetExtension(filename))
+                    Dim filteredDv As DataRowView() = col.Lookup.FindRows(IO.Path.GetExtension(filename))
                     If filteredDv.Length > 0 Then
-                        .Item("file_type").value = (filteredDv(0).Item("file_type"))
+                        .Item("file_type").value = filteredDv(0).Item("file_type")
                     Else
-                        .Item("file_type").value = (IO.Path.GetExtension(filename))
+                        .Item("file_type").value = IO.Path.GetExtension(filename)
                     End If
                 End If
                 ' This is the creation time, not the last-write time.
-                .Item("file_date").value = (IO.File.GetCreationTime(filename))
+                .Item("file_date").value = IO.File.GetCreationTime(filename)
                 Try
                     Dim uni As New System.Text.UnicodeEncoding
                     ' content holds the text "edp.file::" plus the full path, encoded as UTF-16
                     ' and then Base64. It does not hold the file's bytes.
                     .item("content").value = Convert.ToBase64String(uni.GetBytes("edp.file::" & filename))
                 Catch ex As Exception
-                Finally
                 End Try
             Else
-                .Item("file_type").value = (DBNull.Value)
-                .Item("file_date").value = (DBNull.Value)
-                .Item("content").value = (DBNull.Value)
+                .Item("file_type").value = DBNull.Value
+                .Item("file_date").value = DBNull.Value
+                .Item("content").value = DBNull.Value
             End If
         End With
     End Sub
@@ -131,14 +129,14 @@ Partial Public Class VELTERELHandler
         ' for them.
         If eddRow.Table.TableName = "FieldResults_v1" Then
             testKey.analytic_method = GetAnalyticMethod(eddRow)
-            testKey.analysis_date = (eddRow("result_date").ToString())
+            testKey.analysis_date = eddRow("result_date").ToString()
             testKey.fraction = "N"
             testKey.test_type = "INITIAL"
         Else
-            testKey.analytic_method = (eddRow("lab_anl_method_name").ToString())
-            testKey.analysis_date = (eddRow("analysis_date").ToString())
-            testKey.fraction = (eddRow("total_or_dissolved").ToString())
-            testKey.test_type = (eddRow("test_type").ToString())
+            testKey.analytic_method = eddRow("lab_anl_method_name").ToString()
+            testKey.analysis_date = eddRow("analysis_date").ToString()
+            testKey.fraction = eddRow("total_or_dissolved").ToString()
+            testKey.test_type = eddRow("test_type").ToString()
         End If
 
         If Not _alternateKey.Equals(testKey) Then
@@ -332,7 +330,7 @@ Partial Public Class VELTERELHandler
         Dim dt As EarthSoft.EDP.EddTable
         Select Case FieldOrLab.ToLower
             Case "field"
-                dt = DirectCast(Efd.Tables("FieldSample_v1"), EarthSoft.EDP.EddTable)
+                dt = Efd.Tables("FieldSample_v1")
                 dt.InitializeLoad()
                 Pkg.Connection.Fill(Efd, dt.TableName, New EarthSoft.Common.Data.SafeSqlString(q))
                 dt.FinalizeLoad()
@@ -350,20 +348,20 @@ Partial Public Class VELTERELHandler
                     "order by s.sys_loc_code, s.sys_sample_code"
                 q = String.Format(q, Pkg.Connection.FacilityId, TaskCode.Replace("'", "''"))
 
-                dt = DirectCast(Efd.Tables("FieldResults_v1"), EarthSoft.EDP.EddTable)
+                dt = Efd.Tables("FieldResults_v1")
 
                 dt.InitializeLoad()
                 Pkg.Connection.Fill(Efd, dt.TableName, New EarthSoft.Common.Data.SafeSqlString(q))
                 dt.FinalizeLoad()
 
 
-                dt = DirectCast(Efd.Tables("Task_v1"), EarthSoft.EDP.EddTable)
+                dt = Efd.Tables("Task_v1")
                 dt.InitializeLoad()
                 Pkg.Connection.Fill(Efd, dt.TableName, New EarthSoft.Common.Data.SafeSqlString( _
                     String.Format("select * from dt_task where facility_id = {0} and task_code = '{1}'", Pkg.Connection.FacilityId, TaskCode.Replace("'", "''"))))
                 dt.FinalizeLoad()
 
-                dt = DirectCast(Efd.Tables("Location_v1"), EarthSoft.EDP.EddTable)
+                dt = Efd.Tables("Location_v1")
                 dt.InitializeLoad()
                 ' The inner join to dt_well limits this to planned-sample locations that have a
                 ' well row.
@@ -373,7 +371,7 @@ Partial Public Class VELTERELHandler
                     "order by l.sys_loc_code", Pkg.Connection.FacilityId, TaskCode.Replace("'", "''"))))
                 dt.FinalizeLoad()
 
-                dt = DirectCast(Efd.Tables("Well_v1"), EarthSoft.EDP.EddTable)
+                dt = Efd.Tables("Well_v1")
                 dt.InitializeLoad()
                 Pkg.Connection.Fill(Efd, dt.TableName, New EarthSoft.Common.Data.SafeSqlString( _
                     String.Format("select distinct(l.sys_loc_code), w.top_casing_elev from dt_location l inner join dt_well w on w.sys_loc_code = l.sys_loc_code " & _
@@ -382,7 +380,7 @@ Partial Public Class VELTERELHandler
                     "order by l.sys_loc_code", Pkg.Connection.FacilityId, TaskCode.Replace("'", "''"))))
                 dt.FinalizeLoad()
 
-                dt = DirectCast(Efd.Tables("Lithology_v1"), EarthSoft.EDP.EddTable)
+                dt = Efd.Tables("Lithology_v1")
                 dt.InitializeLoad()
                 Pkg.Connection.Fill(Efd, dt.TableName, New EarthSoft.Common.Data.SafeSqlString( _
                 String.Format("select * from dt_lithology where sys_loc_code in " _
@@ -391,7 +389,7 @@ Partial Public Class VELTERELHandler
                 dt.FinalizeLoad()
 
             Case "lab"
-                dt = DirectCast(Efd.Tables("LabSample_v1"), EarthSoft.EDP.EddTable)
+                dt = Efd.Tables("LabSample_v1")
 
                 dt.InitializeLoad()
                 Pkg.Connection.Fill(Efd, dt.TableName, New EarthSoft.Common.Data.SafeSqlString(q))
@@ -410,7 +408,7 @@ Partial Public Class VELTERELHandler
                     "order by s.sys_sample_code"
 
                 q = String.Format(q, Pkg.Connection.FacilityId, TaskCode.Replace("'", "''"))
-                dt = DirectCast(Efd.Tables("TestResults_v1"), EarthSoft.EDP.EddTable)
+                dt = Efd.Tables("TestResults_v1")
 
                 dt.InitializeLoad()
                 Pkg.Connection.Fill(Efd, dt.TableName, New EarthSoft.Common.Data.SafeSqlString(q))

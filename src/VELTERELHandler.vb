@@ -108,10 +108,9 @@ Partial Public Class VELTERELHandler
     End Function
 
     Sub New()
-        ' "STRING".GetType is System.String, the same as GetType(String).
-        _dbSamples.Columns.Add("sys_sample_code", "STRING".GetType)
+        _dbSamples.Columns.Add("sys_sample_code", GetType(String))
         _dbSamples.Columns.Add("sample_date", GetType(Date))
-        _dbSamples.Columns.Add("sys_loc_code", "STRING".GetType)
+        _dbSamples.Columns.Add("sys_loc_code", GetType(String))
 
         ' sys_sample_code is the primary key, so adding a second row with the same code to
         ' _dbSamples raises a ConstraintException.
@@ -176,8 +175,8 @@ Partial Public Class VELTERELHandler
 
 
         ' B. Find the parent-child relations with which to check data completeness.
-        Smp_Trs = CType(TestResults, EddTable).ParentRelations("FK_TestResults_v1_LabSample_v1.required")
-        Smp_TrsQc = CType(TestResultsQC, EddTable).ParentRelations("FK_TestResultsQC_v1_LabSample_v1.required")
+        Smp_Trs = TestResults.ParentRelations("FK_TestResults_v1_LabSample_v1.required")
+        Smp_TrsQc = TestResultsQC.ParentRelations("FK_TestResultsQC_v1_LabSample_v1.required")
         If Efd.package.Connection IsNot Nothing Then
             ' Only true, t, yes or y (any case) set disableERR18. Any other setting value leaves
             ' the check on.
@@ -194,7 +193,7 @@ Partial Public Class VELTERELHandler
         ' STRING_SPLIT needs SQL Server compatibility level 130 or higher. One remap row whose
         ' external_value is a '|'-separated list gives one trimmed entry per code. Only active
         ' ('A') COG_LOCATIONS rows are read.
-        Dim fieldSql As String = String.Format("SELECT RTRIM(LTRIM(cs.Value)) as external_value, internal_value FROM rt_remap_detail CROSS APPLY STRING_SPLIT(external_value, '|') cs WHERE external_field LIKE '%sys_loc_code%'AND status_flag = 'A' AND remap_code = 'COG_LOCATIONS'")
+        Dim fieldSql As String = "SELECT RTRIM(LTRIM(cs.Value)) as external_value, internal_value FROM rt_remap_detail CROSS APPLY STRING_SPLIT(external_value, '|') cs WHERE external_field LIKE '%sys_loc_code%'AND status_flag = 'A' AND remap_code = 'COG_LOCATIONS'"
         If Efd.package.Connection IsNot Nothing Then
             Dim ds_result As New DataSet
             Efd.package.Connection.Fill(ds_result, "rt_remap_detail", New EarthSoft.Common.Data.SafeSqlString(fieldSql))
@@ -233,7 +232,6 @@ Partial Public Class VELTERELHandler
             Return ""
         Else
             ' Borelog requires end depth
-            Dim materialTypeOrig As String = eddRow.Item("material_type")
             Dim scode As String = eddRow.Item("sys_loc_code")
             Dim dstart As Decimal = eddRow.Item("start_depth")
             ' Single quotes are doubled so a sys_loc_code containing an apostrophe does not break
