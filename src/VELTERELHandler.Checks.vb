@@ -13,12 +13,6 @@ Imports EarthSoft.EDP.EO.Mapping
 Partial Public Class VELTERELHandler
     Inherits EddCustomHandler
 
-#Region "Members"
-
-    ' Variable that will tell us if the EDD file is loading
-
-#End Region
-
     ''' <summary>
     ''' Placeholders are filled by position from the row's ItemArray, so the test batch table must
     ''' keep sys_sample_code, lab_anl_method_name, analysis_date, total_or_dissolved and test_type
@@ -537,9 +531,9 @@ Partial Public Class VELTERELHandler
 
         If Not Connection Is Nothing AndAlso Not row.IsNull("sys_loc_code") AndAlso row("sys_loc_code").ToString.Length > 0 Then
             Dim sys_loc_code As String = row("sys_loc_code").ToString
-            ' ht_db is looked up by the upper-case code. The Location table and _dbLocations below
-            ' use the code exactly as entered.
-            If ht_db.ContainsKey(sys_loc_code.ToUpper) Then
+            ' _locationRemap is looked up by the upper-case code. The Location table and _dbLocations
+            ' below use the code exactly as entered.
+            If _locationRemap.ContainsKey(sys_loc_code.ToUpper) Then
                 RemoveError(e.Row, e.Column, EarthSoft.EDP.EddErrors.ERR16)
                 Exit Sub
             End If

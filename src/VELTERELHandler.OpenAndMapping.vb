@@ -12,10 +12,10 @@ Partial Public Class VELTERELHandler
                 Dim key_column As Object = "sys_loc_code"
                 If Not row.IsNull(key_column) Then
                     Dim key_value As String = row(key_column)
-                    Dim new_key As String = ht_db.Item(key_value)
+                    Dim new_key As String = _locationRemap.Item(key_value)
 
-                    ' A code with no entry in ht_db comes back as Nothing and leaves the row
-                    ' unchanged.
+                    ' A code with no entry in _locationRemap comes back as Nothing and leaves the
+                    ' row unchanged.
                     If key_value IsNot Nothing And new_key IsNot Nothing Then
                         row(key_column) = new_key
                     End If
@@ -151,8 +151,8 @@ Partial Public Class VELTERELHandler
 
             ' Quotes in the schema id are doubled and the id is lowercased so it compares against
             ' lower(config_key).
-            Dim key As String = String.Format("select string_value from st_config where lower(config_section)='earthsoft.edp.formats' and lower(config_key)='{0}' and lower(object_type)='column' and lower(object_value)='analytic_method'", _formatDefinition.Schema.Id.Replace("'", "''").ToLower)
-            Dim config As Object = Connection.ExecuteScalar(key)
+            Dim configQuery As String = String.Format("select string_value from st_config where lower(config_section)='earthsoft.edp.formats' and lower(config_key)='{0}' and lower(object_type)='column' and lower(object_value)='analytic_method'", _formatDefinition.Schema.Id.Replace("'", "''").ToLower)
+            Dim config As Object = Connection.ExecuteScalar(configQuery)
             ' A null or empty string_value also falls back to "FIELD MEASURE", and that fallback
             ' stays cached.
             If config IsNot Nothing AndAlso config.ToString.Length > 0 Then

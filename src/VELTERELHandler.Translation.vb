@@ -120,7 +120,7 @@ Partial Public Class VELTERELHandler
     ''' again.
     ''' </summary>
     Public Function GetTestID(ByVal eddRow As System.Data.DataRow, ByVal targetRow As System.Data.DataRow) As Integer
-        Static _alternateKeyIndex As Integer
+        Static _testId As Integer
         Static _alternateKey As New TestAlternateKey
 
         Dim testKey As New TestAlternateKey
@@ -162,15 +162,15 @@ Partial Public Class VELTERELHandler
 
 
             If dv.Count > 0 Then
-                _alternateKeyIndex = dv.Item(0)("test_id")
+                _testId = dv.Item(0)("test_id")
             Else
-                _alternateKeyIndex = -1
+                _testId = -1
             End If
 
             dv.RowFilter = rowFilter
         End If
 
-        Return _alternateKeyIndex
+        Return _testId
     End Function
 
     Public Function Populate_dt_measure_datum(ByVal eddRow As DataRow) As Boolean
@@ -422,12 +422,12 @@ Partial Public Class VELTERELHandler
     End Function
 
     ''' <summary>
-    ''' AddHash stores keys in upper case, so only an upper-case key can match. Unmapped keys come
-    ''' back unchanged.
+    ''' BuildLocationRemap stores keys in upper case, so only an upper-case key can match. Unmapped
+    ''' keys come back unchanged.
     ''' </summary>
     Private Function RemapSysLocCode(ByVal key As String) As String
-        If ht_db.ContainsKey(key) Then
-            Return ht_db.Item(key)
+        If _locationRemap.ContainsKey(key) Then
+            Return _locationRemap.Item(key)
         End If
         Return key
     End Function
@@ -437,7 +437,7 @@ Partial Public Class VELTERELHandler
     ''' case) or a missing table makes Add fail. The error is logged and the whole table is emptied,
     ''' so no remapping applies.
     ''' </summary>
-    Private Function AddHash(ByRef ds As DataSet) As Hashtable
+    Private Function BuildLocationRemap(ByRef ds As DataSet) As Hashtable
         Dim ht As New Hashtable
         Try
             Dim dr As DataRow

@@ -30,13 +30,14 @@ Partial Public Class VELTERELHandler
     Dim Smp_Trs As EddRelation
     Dim Smp_TrsQc As EddRelation
     Dim sampleRow As DataRow
+    ' Variable that will tell us if the EDD file is loading
     Dim IsLoading As Boolean = False
     Dim _dbSamples As New DataTable
     Dim _dbLocations As New Dictionary(Of String, Boolean)
     Dim disableERR18 As Boolean = False
 
 
-    Dim ht_db As New Hashtable
+    Dim _locationRemap As New Hashtable
 
     Dim resultChecker As Result
 
@@ -197,8 +198,8 @@ Partial Public Class VELTERELHandler
         If Efd.package.Connection IsNot Nothing Then
             Dim ds_result As New DataSet
             Efd.package.Connection.Fill(ds_result, "rt_remap_detail", New EarthSoft.Common.Data.SafeSqlString(fieldSql))
-            ' The previous table in ht_db is replaced, not merged.
-            ht_db = AddHash(ds_result)
+            ' The previous table in _locationRemap is replaced, not merged.
+            _locationRemap = BuildLocationRemap(ds_result)
         End If
     End Sub
 
