@@ -1,5 +1,5 @@
 Public Class CheckTests
-    ' Job 4: coordinate group (ERR01 -> ERR66), x/y pair (ERR05) and value/unit pairs (ERR06) on Location_v1.
+    ' Coordinate group (ERR01 -> ERR66), x/y pair (ERR05) and value/unit pairs (ERR06) on Location_v1.
     <Fact>
     Public Sub Location_coordinate_group_and_pairs()
         Dim edd As New Edd()
@@ -17,7 +17,7 @@ Public Class CheckTests
         Assert.Empty(edd.Codes(pairs, "total_depth"))
     End Sub
 
-    ' Job 4: any datum field needs datum_start_date, on Location_v1 and Well_v1 (ERR27).
+    ' Any datum field needs datum_start_date, on Location_v1 and Well_v1 (ERR27).
     <Fact>
     Public Sub Datum_fields_need_datum_start_date()
         Dim edd As New Edd()
@@ -32,7 +32,7 @@ Public Class CheckTests
         Next
     End Sub
 
-    ' Job 4: data_provider must be in the DataProvider section, the package's non-LAB companies or the database (ERR07 -> ERR08).
+    ' data_provider must be in the DataProvider section, the package's non-LAB companies or the database (ERR07 -> ERR08).
     <Fact>
     Public Sub Data_provider_must_be_known()
         Dim offline As New Edd()
@@ -52,7 +52,7 @@ Public Class CheckTests
         End Try
     End Sub
 
-    ' Job 5: sys_sample_code in the database with the same date and location (ERR18 -> ERR50/ERR51); warnings stay suppressed unless switched on.
+    ' sys_sample_code in the database with the same date and location (ERR18 -> ERR50/ERR51); warnings stay suppressed unless switched on.
     <Fact>
     Public Sub Sample_code_checked_against_database()
         Dim quiet As New Edd(connected:=True)
@@ -75,7 +75,7 @@ Public Class CheckTests
         Assert.Equal({EddErrors.ERR51}, fresh.Codes(moved, "sys_loc_code"))
     End Sub
 
-    ' Job 5: sample types that need a parent require parent_sample_code (ERR21 -> ERR10).
+    ' Sample types that need a parent require parent_sample_code (ERR21 -> ERR10).
     <Fact>
     Public Sub Parent_sample_required_by_sample_type()
         Dim edd As New Edd(connected:=True)
@@ -90,7 +90,7 @@ Public Class CheckTests
         Assert.Empty(offline.Codes(offline.Add("LabSample_v1", "sys_sample_code=D-1", "sample_type_code=FD")))
     End Sub
 
-    ' Job 5: a FieldSample without sys_sample_code gets location_yyyyMMddHHmm, and an existing one is kept (ERR04).
+    ' A FieldSample without sys_sample_code gets location_yyyyMMddHHmm, and an existing one is kept (ERR04).
     <Fact>
     Public Sub FieldSample_code_generated_from_location_and_date()
         Dim edd As New Edd()
@@ -99,7 +99,7 @@ Public Class CheckTests
         Assert.True(edd.Add("FieldSample_v1", "sys_loc_code=MW-01", "sample_date=someday").IsNull("sys_sample_code"))
     End Sub
 
-    ' Job 5: sys_loc_code must be in Location_v1, the remap or dt_location, in every table that has one (ERR19 -> ERR16).
+    ' sys_loc_code must be in Location_v1, the remap or dt_location, in every table that has one (ERR19 -> ERR16).
     <Fact>
     Public Sub Sys_loc_code_must_be_known_in_every_table()
         Dim edd As New Edd(connected:=True)
@@ -116,7 +116,7 @@ Public Class CheckTests
         Assert.Empty(offline.Codes(offline.Add("LabSample_v1", "sys_sample_code=X", "sys_loc_code=NOPE")))
     End Sub
 
-    ' Job 6: reportable_result, qualifiers, dates, result_value, detection limit and lab logistics on both result tables.
+    ' reportable_result, qualifiers, dates, result_value, detection limit and lab logistics on both result tables.
     <Fact>
     Public Sub Result_checks_on_both_result_tables()
         Dim edd As New Edd(connected:=True)
@@ -152,7 +152,7 @@ Public Class CheckTests
         Assert.Empty(offline.Codes(offline.Add("TestResults_v1", "interpreted_qualifiers=X")))
     End Sub
 
-    ' Job 7: water_level_elev = reference elevation - depth, rounded to the column's defined length (ERR03).
+    ' water_level_elev = reference elevation - depth, rounded to the column's defined length (ERR03).
     <Fact>
     Public Sub Water_level_elevation_computed()
         Dim edd As New Edd()
@@ -167,7 +167,7 @@ Public Class CheckTests
         Assert.True(comment.IsNull("water_level_elev"))
     End Sub
 
-    ' Job 8: a Lithology layer with material_type needs an end depth (ERR24).
+    ' A Lithology layer with material_type needs an end depth (ERR24).
     <Fact>
     Public Sub Lithology_material_type_needs_end_depth()
         Dim edd As New Edd()
@@ -181,7 +181,7 @@ Public Class CheckTests
         Assert.Empty(edd.Codes(row))
     End Sub
 
-    ' Job 9: an external URL must answer 200 to HEAD (ERR_InvalidExternalUrl).
+    ' An external URL must answer 200 to HEAD (ERR_InvalidExternalUrl).
     <Fact>
     Public Sub External_url_must_answer_200()
         Dim listener As New Net.HttpListener
@@ -210,7 +210,7 @@ Public Class CheckTests
         End Try
     End Sub
 
-    ' Job 10: a test batch needs a matching result in TestResults_v1 or TestResultsQC_v1 (ERR65).
+    ' A test batch needs a matching result in TestResults_v1 or TestResultsQC_v1 (ERR65).
     <Fact>
     Public Sub Test_batch_needs_matching_result()
         Dim edd As New Edd()
@@ -229,7 +229,7 @@ Public Class CheckTests
         Assert.Empty(edd.Codes(edd.Add("TestBatch_v1", quoted)))
     End Sub
 
-    ' Job 11: the handler's texts, the named codes' texts, and the warnings suppressed on every new error list.
+    ' The handler's texts, the named codes' texts, and the warnings suppressed on every new error list.
     <Fact>
     Public Sub Error_texts_and_suppressed_warnings()
         Dim edd As New Edd()

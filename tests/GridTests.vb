@@ -1,7 +1,7 @@
 Imports EarthSoft.EDP.Grid
 
 Public Class GridTests
-    ' Job 12: after an edit the grid re-checks the dependent cells (Grid_AfterCellUpdate -> *_Refresh).
+    ' After an edit the grid re-checks the dependent cells (Grid_AfterCellUpdate -> *_Refresh).
     <Fact>
     Public Sub After_cell_update_rechecks_dependent_cells()
         Dim edd As New Edd()
@@ -31,7 +31,7 @@ Public Class GridTests
         Next
     End Sub
 
-    ' Job 13: a file picked for a Files_v1 cell fills the cell, file_type, file_date and content.
+    ' A file picked for a Files_v1 cell fills the cell, file_type, file_date and content.
     <Fact>
     Public Sub Click_cell_button_fills_file_fields()
         Dim edd As New Edd()

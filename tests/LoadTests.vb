@@ -1,7 +1,7 @@
 Imports System.IO
 
 Public Class LoadTests
-    ' Job 1: AddDataHandlers reads the setting and the COG_LOCATIONS remap with a connection, and runs without one.
+    ' AddDataHandlers reads the setting and the COG_LOCATIONS remap with a connection, and runs without one.
     <Fact>
     Public Sub AddDataHandlers_reads_remap_and_setting_with_a_connection_and_runs_without()
         Dim offline As New Edd()
@@ -21,7 +21,7 @@ Public Class LoadTests
         End Try
     End Sub
 
-    ' Job 2: Open loads each kind of file into the same rows; every LabSample without results gets ERR04.
+    ' Open loads each kind of file into the same rows; every LabSample without results gets ERR04.
     <Theory>
     <InlineData(".txt")>
     <InlineData(".csv")>
@@ -59,7 +59,7 @@ Public Class LoadTests
         Assert.Equal("INITIAL", edd.Efd.Tables("TestResults_v1").Rows(0)("test_type"))
     End Sub
 
-    ' Job 3: after a LabSample load its sys_loc_code is remapped; without a connection nothing is.
+    ' After a LabSample load its sys_loc_code is remapped; without a connection nothing is.
     <Fact>
     Public Sub LabSample_load_remaps_sys_loc_code()
         Dim file = Path.Combine(Path.GetTempPath(), "LabSample_v1.txt")
@@ -76,7 +76,7 @@ Public Class LoadTests
         Assert.Equal("MW-01", offline.Efd.Tables("LabSample_v1").Rows(0)("sys_loc_code"))
     End Sub
 
-    ' Job 3: the rules of GetEndDepth.
+    ' The rules of GetEndDepth.
     <Fact>
     Public Sub GetEndDepth_takes_next_deeper_layer_else_location_total_depth()
         Dim edd As New Edd()

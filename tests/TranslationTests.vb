@@ -3,7 +3,7 @@ Public Class TranslationTests
         Return table.Rows.Cast(Of DataRow).Select(Function(r) r(column).ToString).ToArray()
     End Function
 
-    ' Job 14: a pre-sampling EDD filled from the task's planned samples, "field" and "lab".
+    ' A pre-sampling EDD filled from the task's planned samples, "field" and "lab".
     <Fact>
     Public Sub PopulatePreSamplingEdd_fills_field_and_lab_edds()
         Dim field As New Edd(connected:=True)
@@ -42,7 +42,7 @@ Public Class TranslationTests
         Return ds
     End Function
 
-    ' Job 15: GetTestID (with GetSampleId and GetAnalyticMethod) and GetLiquidLimit find the target's sample and test.
+    ' GetTestID (with GetSampleId and GetAnalyticMethod) and GetLiquidLimit find the target's sample and test.
     <Fact>
     Public Sub GetTestID_and_GetLiquidLimit_find_the_target_sample_and_test()
         Dim target = SampleAndTest()
@@ -78,7 +78,7 @@ Public Class TranslationTests
         Assert.Equal("", edd.Handler.GetLiquidLimit(geo, codeRow))
     End Sub
 
-    ' Job 15: the Populate_* and Has* predicates that decide which target tables a row reaches.
+    ' The Populate_* and Has* predicates that decide which target tables a row reaches.
     <Fact>
     Public Sub Predicates_decide_target_tables()
         Dim edd As New Edd()
@@ -110,7 +110,7 @@ Public Class TranslationTests
         Assert.True(h.Populate_lab_name_code(result) AndAlso Not h.HasLabSdg(result))
     End Sub
 
-    ' Job 15: the functions that compute a value or write into the target DataSet.
+    ' The functions that compute a value or write into the target DataSet.
     <Fact>
     Public Sub Value_functions_fill_the_target()
         Dim edd As New Edd()
